@@ -11,6 +11,11 @@ Partial Public Class Form1
 	Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
         ' The open string is "port,baud". With the defaults from Form1_Load this is "COM3,9600".
         hPort = PACNET.UART.Open((cmbCOMPort.Text + "," + cmbBaudRate.Text))
+		If (hPort = IntPtr.Zero) Then
+			Dim dwErr As UInt32 = PACNET.ErrHandling.GetLastError()
+            MessageBox.Show(CType(dwErr, PACNET.ErrCode).ToString() + ControlChars.Lf + "Error Code: " + "0x" + dwErr.ToString("X"))
+			Exit Sub
+		End If
         btnOpen.Enabled = False
         btnClose.Enabled = True
         ' The panel holding every I/O button is enabled only here and disabled again on Close.
@@ -25,7 +30,7 @@ Partial Public Class Form1
 	End Sub
 
 	Private Sub btnWrite_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnWrite.Click
-		GetTxtValue()
+		If (GetTxtValue() = False) Then Exit Sub
 		Dim bRet As Boolean = False
         bRet = PACNET.PAC_IO.WriteAO(hPort, iAddress, iCurrentCh, iTotalCh, fValue)
 		If (bRet = False) Then
@@ -37,7 +42,7 @@ Partial Public Class Form1
 	End Sub
 
 	Private Sub btnRead_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRead.Click
-		GetTxtValue()
+		If (GetTxtValue() = False) Then Exit Sub
 		Dim bRet As Boolean = False
 		Dim fGetValue As Single = 0
         bRet = PACNET.PAC_IO.ReadAO(hPort, iAddress, iCurrentCh, iTotalCh, fGetValue)
@@ -51,10 +56,10 @@ Partial Public Class Form1
 	End Sub
 
 	Private Sub btnClear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClear.Click
-		GetTxtValue()
+		If (GetTxtValue() = False) Then Exit Sub
 		Dim bRet As Boolean = False
         ' GetTxtValue still parses the value box even though 0 is written here, so invalid text
-        ' there stops the clear.
+        ' there stops the clear with its message.
         bRet = PACNET.PAC_IO.WriteAO(hPort, iAddress, iCurrentCh, iTotalCh, 0)
 		If (bRet = False) Then
 			Dim dwErr As UInt32 = PACNET.ErrHandling.GetLastError()
@@ -65,11 +70,16 @@ Partial Public Class Form1
 	End Sub
 
 	Private Sub btnCfgWDT_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCfgWDT.Click
-		GetTxtValue()
+		If (GetTxtValue() = False) Then Exit Sub
 		Dim bRet As Boolean
 		Dim Timeout As Integer = 0
 		' The label gives the timeout in 0.1 s units, so the default 50 means 5 seconds.
-		Timeout = Convert.ToInt32(txtbWTDTimeout.Text)
+		Try
+			Timeout = Convert.ToInt32(txtbWTDTimeout.Text)
+		Catch ex As SystemException
+			MessageBox.Show("WTDTimeout input format = number   EX:50 ")
+			Exit Sub
+		End Try
         bRet = PACNET.PAC_IO.SetModuleWDTConfig(hPort, iAddress, CShort(1), Timeout, 0)
 		If (bRet = False) Then
 			Dim dwErr As UInt32 = PACNET.ErrHandling.GetLastError()
@@ -78,7 +88,7 @@ Partial Public Class Form1
 	End Sub
 
 	Private Sub btnGetWDT_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnGetWDT.Click
-		GetTxtValue()
+		If (GetTxtValue() = False) Then Exit Sub
 		Dim bRet As Boolean
 		Dim iSafeValue As Integer = 0
 		Dim lTimeout As Integer = 0
@@ -94,7 +104,7 @@ Partial Public Class Form1
 	End Sub
 
 	Private Sub btnRestWDT_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRestWDT.Click
-		GetTxtValue()
+		If (GetTxtValue() = False) Then Exit Sub
 		Dim bRet As Boolean
         bRet = PACNET.PAC_IO.ResetModuleWDT(hPort, iAddress)
 		If (bRet = False) Then
@@ -104,7 +114,7 @@ Partial Public Class Form1
 	End Sub
 
 	Private Sub btnRefreshWDT_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRefreshWDT.Click
-		GetTxtValue()
+		If (GetTxtValue() = False) Then Exit Sub
 		Dim bRet As Boolean
         bRet = PACNET.PAC_IO.RefreshModuleWDT(hPort, iAddress)
 		If (bRet = False) Then
@@ -122,18 +132,19 @@ Partial Public Class Form1
         bRet = PACNET.UART.SendCmdExt(hPort, PACNET.MISC.AnsiString("$" + txtAddress.Text + "M"), 4, sValue, CType(sValue.Length, UInt32))
 		If (bRet = True) Then
             sResult = PACNET.MISC.WideString(sValue)
-			' Drops the first three characters of the reply. A reply shorter than seven characters
-			' makes these Substring calls throw.
+			' Drops the first three characters of the reply ("!AA", or "?AA" when the module refuses).
 			Dim sModule As String = sResult.Substring(3, sResult.Length - 3)
-			If ((sModule.Substring(0, 4) = "7021") OrElse (sModule.Substring(0, 4) = "7022")) Then
+			If (sModule.StartsWith("7021") OrElse sModule.StartsWith("7022")) Then
                 MessageBox.Show("The following modules do not support Read_AO_Power_On function" + ControlChars.Lf + ControlChars.Cr + "I-7021" + ControlChars.Lf + ControlChars.Cr + "I-7022" + ControlChars.Lf + ControlChars.Cr + ControlChars.Lf + ControlChars.Cr + ControlChars.Lf + ControlChars.Cr + "Your module is I-" + sModule)
+				Exit Sub
 			End If
 		Else
 			MessageBox.Show("Address input format = ##   EX:01 ")
+			Exit Sub
 		End If
 
-		' The power-on read below runs whatever the model check or the command returned.
-		GetTxtValue()
+		' The power-on read below runs only after the model check passed.
+		If (GetTxtValue() = False) Then Exit Sub
 		Dim fGetValue As Single = 0
         bRet = PACNET.PAC_IO.ReadModulePowerOnValueAO(hPort, iAddress, iCurrentCh, iTotalCh, fGetValue)
 		If (bRet = False) Then
@@ -144,7 +155,7 @@ Partial Public Class Form1
 	End Sub
 
 	Private Sub btnWritePower_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnWritePower.Click
-		GetTxtValue()
+		If (GetTxtValue() = False) Then Exit Sub
 		Dim bRet As Boolean = False
         bRet = PACNET.PAC_IO.WriteModulePowerOnValueAO(hPort, iAddress, iCurrentCh, iTotalCh, fValue)
 		If (bRet = False) Then
@@ -154,7 +165,7 @@ Partial Public Class Form1
 	End Sub
 
 	Private Sub btnReadSafe_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnReadSafe.Click
-		GetTxtValue()
+		If (GetTxtValue() = False) Then Exit Sub
 		Dim bRet As Boolean = False
 		Dim fGetValue As Single = 0
         bRet = PACNET.PAC_IO.ReadModuleSafeValueAO(hPort, iAddress, iCurrentCh, iTotalCh, fGetValue)
@@ -166,7 +177,7 @@ Partial Public Class Form1
 	End Sub
 
 	Private Sub btnWriteSafe_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnWriteSafe.Click
-		GetTxtValue()
+		If (GetTxtValue() = False) Then Exit Sub
 		Dim bRet As Boolean = False
         bRet = PACNET.PAC_IO.WriteModuleSafeValueAO(hPort, iAddress, iCurrentCh, iTotalCh, fValue)
 		If (bRet = False) Then
@@ -184,17 +195,24 @@ Partial Public Class Form1
 		btnClose.Enabled = False
 	End Sub
 
-	Private Sub GetTxtValue()
+	Private Function GetTxtValue() As Boolean
         ' Every handler calls this first, so the fields always match the text boxes at click time.
-        ' Empty or non-numeric text makes Convert throw before any bus traffic. The address is
-        ' parsed as decimal, so "10" gives 10, not 16.
-        iAddress = PACNET.PAC_IO.PAC_REMOTE_IO(Convert.ToInt32(txtAddress.Text))
-		iCurrentCh = Convert.ToInt32(txtCurrentCH.Text)
-		iTotalCh = Convert.ToInt32(txtTotalCH.Text)
-		' Parsed with the current culture's number format, so the default "1.23" relies on "."
-		' being the decimal separator.
-		fValue = Convert.ToSingle(txtValue.Text)
-	End Sub
+        ' Empty or non-numeric text makes Convert throw; the message shows and the handler stops
+        ' before any bus traffic. The address is parsed as hex, as the model check sends it, so
+        ' "10" gives 16.
+        Try
+            iAddress = PACNET.PAC_IO.PAC_REMOTE_IO(Convert.ToInt32(txtAddress.Text, 16))
+			iCurrentCh = Convert.ToInt32(txtCurrentCH.Text)
+			iTotalCh = Convert.ToInt32(txtTotalCH.Text)
+			' Parsed with the current culture's number format, so the default "1.23" relies on "."
+			' being the decimal separator.
+			fValue = Convert.ToSingle(txtValue.Text)
+		Catch ex As SystemException
+			MessageBox.Show("Input format: Address = ##   Channels = number   AO Value = float")
+			Return False
+		End Try
+		Return True
+	End Function
 #End Region
 
     Public Shared Sub Main()

@@ -46,8 +46,11 @@ Public Class Form1Tests
 									Next
 								End Sub
 		closer.Start()
-		CType(Box(button), Button).PerformClick()
-		closer.Dispose()
+		Try
+			CType(Box(button), Button).PerformClick()
+		Finally
+			closer.Dispose()
+		End Try
 		Return said
 	End Function
 
@@ -83,6 +86,17 @@ Public Class Form1Tests
 		Box("txtCurrentCH").Text = "0"
 		Click("btnRead")
 		Assert.Equal("Read AO: 1.23", Box("txtRead").Text)
+	End Sub
+
+	' Text that is not a number stops the job with a message before anything goes on the line.
+	<Theory>
+	<InlineData("txtValue", "", "btnWrite")>
+	<InlineData("txtbWTDTimeout", "x", "btnCfgWDT")>
+	Public Sub NonNumericTextShowsAMessageAndSendsNothing(ByVal textBox As String, ByVal text As String, ByVal button As String)
+		Click("btnOpen")
+		Box(textBox).Text = text
+		Assert.Single(Click(button))
+		Assert.Equal("", Traffic.ToString())
 	End Sub
 
 	<Fact>
@@ -127,11 +141,20 @@ Public Class Form1Tests
 	End Sub
 
 	<Fact>
-	Public Sub ReadPowerOnWarnsOfA7022AndStillReads()
+	Public Sub ReadPowerOnWarnsOfA7022AndDoesNotRead()
 		CType(Box("cmbCOMPort"), ComboBox).SelectedIndex = 4
 		Click("btnOpen")
 		Assert.EndsWith("Your module is I-7022", Click("btnReadPower").Single())
-		Assert.Equal("Read PowerOn ValueAO: 0", Box("txtRead").Text)
+		Assert.Equal("$00M -> !007022", Traffic.ToString().Trim())
+		Assert.Equal("", Box("txtRead").Text)
+	End Sub
+
+	' "001" sends "$001", which the module at 00 refuses; the read then goes to address 01.
+	<Fact>
+	Public Sub ReadPowerOnAfterARefusedModelCheckShowsTheReadError()
+		Click("btnOpen")
+		Box("txtAddress").Text = "001"
+		Assert.Equal({"ReplyTimeout" + vbLf + "Error Code: 0x1002"}, Click("btnReadPower"))
 	End Sub
 
 	' No module at address 01; the module has no channel 7.

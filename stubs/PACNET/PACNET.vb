@@ -46,7 +46,7 @@ Public Module UART
 	Public Function Open(ByVal openString As String) As IntPtr
 		Dim target As String = Environment.GetEnvironmentVariable(openString.Split(","c)(0))
 		Dim line As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-		If target IsNot Nothing Then
+		If target <> "" Then
 			Try
 				line.Connect(target.Split(":"c)(0), CInt(target.Split(":"c)(1)))
 			Catch ex As SocketException
@@ -70,10 +70,10 @@ Public Module UART
 		End If
 	End Sub
 
-	' Sends count bytes of command and CR; copies the reply without CR into reply, ending it with a
+	' Sends count bytes of command (all of it when shorter) and CR; copies the reply without CR into reply, ending it with a
 	' zero byte. True when a reply came.
 	Public Function SendCmdExt(ByVal hPort As IntPtr, ByVal command As Byte(), ByVal count As UInt32, ByVal reply As Byte(), ByVal size As UInt32) As Boolean
-		Dim answer As String = Exchange(hPort, Encoding.ASCII.GetString(command, 0, CInt(count)))
+		Dim answer As String = Exchange(hPort, Encoding.ASCII.GetString(command, 0, Math.Min(CInt(count), command.Length)))
 		If answer Is Nothing Then Return False
 		Dim length As Integer = Math.Min(answer.Length, CInt(size) - 1)
 		Encoding.ASCII.GetBytes(answer, 0, length, reply, 0)
