@@ -70,8 +70,8 @@ Public Module UART
 		End If
 	End Sub
 
-	' Sends count bytes of command (all of it when shorter) and CR; copies the reply without CR into reply, ending it with a
-	' zero byte. True when a reply came.
+	' Sends count bytes of command (all of it when shorter) and CR; copies the reply without CR into
+	' reply, ending it with a zero byte. True when a reply came.
 	Public Function SendCmdExt(ByVal hPort As IntPtr, ByVal command As Byte(), ByVal count As UInt32, ByVal reply As Byte(), ByVal size As UInt32) As Boolean
 		Dim answer As String = Exchange(hPort, Encoding.ASCII.GetString(command, 0, Math.Min(CInt(count), command.Length)))
 		If answer Is Nothing Then Return False
