@@ -10,7 +10,7 @@ Partial Public Class Form1
 #Region "Functions"
 	Private Sub btnOpen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOpen.Click
         ' The open string is "port,baud". With the defaults from Form1_Load this is "COM3,9600".
-        hPort = PACNET.UART.Open((cmbCOMPort.Text + "," + cmbBaudRate.Text))
+        hPort = PACNET.UART.Open(cmbCOMPort.Text + "," + cmbBaudRate.Text)
 		If (hPort = IntPtr.Zero) Then
 			Dim dwErr As UInt32 = PACNET.ErrHandling.GetLastError()
             MessageBox.Show(CType(dwErr, PACNET.ErrCode).ToString() + ControlChars.Lf + "Error Code: " + "0x" + dwErr.ToString("X"))
@@ -80,7 +80,7 @@ Partial Public Class Form1
 			MessageBox.Show("WTDTimeout input format = number   EX:50 ")
 			Exit Sub
 		End Try
-        bRet = PACNET.PAC_IO.SetModuleWDTConfig(hPort, iAddress, CShort(1), Timeout, 0)
+        bRet = PACNET.PAC_IO.SetModuleWDTConfig(hPort, iAddress, 1, Timeout, 0)
 		If (bRet = False) Then
 			Dim dwErr As UInt32 = PACNET.ErrHandling.GetLastError()
             MessageBox.Show(CType(dwErr, PACNET.ErrCode).ToString() + ControlChars.Lf + "Error Code: " + "0x" + dwErr.ToString("X"))
@@ -129,7 +129,7 @@ Partial Public Class Form1
 		Dim bRet As Boolean
         ' The address text goes into the command exactly as typed, so "01" sends "$01M". The reply
         ' lands in the 20-byte buffer.
-        bRet = PACNET.UART.SendCmdExt(hPort, PACNET.MISC.AnsiString("$" + txtAddress.Text + "M"), 4, sValue, CType(sValue.Length, UInt32))
+        bRet = PACNET.UART.SendCmdExt(hPort, PACNET.MISC.AnsiString("$" + txtAddress.Text + "M"), 4, sValue, sValue.Length)
 		If (bRet = True) Then
             sResult = PACNET.MISC.WideString(sValue)
 			' Drops the first three characters of the reply ("!AA", or "?AA" when the module refuses).
