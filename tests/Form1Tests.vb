@@ -15,7 +15,7 @@ Public Class Form1Tests
 			Dim stand_in As New Threading.Thread(Sub() AOModule.Program.Main(args)) With {.IsBackground = True}
 			stand_in.Start()
 		Next
-		Threading.SpinWait.SpinUntil(Function() Traffic.ToString().Contains("47122"), 5000)
+		Threading.SpinWait.SpinUntil(Function() Traffic.ToString().Contains("47124") AndAlso Traffic.ToString().Contains("47122"), 5000)
 	End Sub
 
 	Public Sub New()
