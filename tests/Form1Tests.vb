@@ -4,22 +4,26 @@ Public Class Form1Tests
 	Implements IDisposable
 
 	' What the stand-ins print: each command they got and their reply.
+	' The stand-ins write from their own threads through Output, which locks itself; reads take that lock.
 	Private Shared ReadOnly Traffic As New IO.StringWriter()
+	Private Shared ReadOnly Output As IO.TextWriter = IO.TextWriter.Synchronized(Traffic)
 	Private ReadOnly Window As New Form1()
 
 	Shared Sub New()
-		Console.SetOut(Traffic)
+		Console.SetOut(Output)
 		Environment.SetEnvironmentVariable("COM3", "127.0.0.1:47124")
 		Environment.SetEnvironmentVariable("COM4", "127.0.0.1:47122")
 		For Each args As String() In {({"127.0.0.1:47124"}), ({"127.0.0.1:47122", "00", "7022"})}
 			Dim stand_in As New Threading.Thread(Sub() AOModule.Program.Main(args)) With {.IsBackground = True}
 			stand_in.Start()
 		Next
-		Threading.SpinWait.SpinUntil(Function() Traffic.ToString().Contains("47124") AndAlso Traffic.ToString().Contains("47122"), 5000)
+		Threading.SpinWait.SpinUntil(Function() Heard().Contains("47124") AndAlso Heard().Contains("47122"), 5000)
 	End Sub
 
 	Public Sub New()
-		Traffic.GetStringBuilder().Clear()
+		SyncLock Output
+			Traffic.GetStringBuilder().Clear()
+		End SyncLock
 		Window.Show()
 	End Sub
 
@@ -27,6 +31,12 @@ Public Class Form1Tests
 		If Box("btnClose").Enabled Then Click("btnClose")
 		Window.Dispose()
 	End Sub
+
+	Private Shared Function Heard() As String
+		SyncLock Output
+			Return Traffic.ToString()
+		End SyncLock
+	End Function
 
 	Private Function Box(ByVal name As String) As Control
 		Return Window.Controls.Find(name, True)(0)
@@ -96,7 +106,7 @@ Public Class Form1Tests
 		Click("btnOpen")
 		Box(textBox).Text = text
 		Assert.Single(Click(button))
-		Assert.Equal("", Traffic.ToString())
+		Assert.Equal("", Heard())
 	End Sub
 
 	<Fact>
@@ -125,7 +135,7 @@ Public Class Form1Tests
 		Click("btnOpen")
 		Assert.Empty(Click(button))
 		' A command without reply reaches the stand-in after the click is over.
-		Assert.True(Threading.SpinWait.SpinUntil(Function() Traffic.ToString().Contains(line), 1000), Traffic.ToString())
+		Assert.True(Threading.SpinWait.SpinUntil(Function() Heard().Contains(line), 1000), Heard())
 	End Sub
 
 	' The default module, a 7024, brings no warning on Read PowerOn.
@@ -145,7 +155,7 @@ Public Class Form1Tests
 		CType(Box("cmbCOMPort"), ComboBox).SelectedIndex = 4
 		Click("btnOpen")
 		Assert.EndsWith("Your module is I-7022", Click("btnReadPower").Single())
-		Assert.Equal("$00M -> !007022", Traffic.ToString().Trim())
+		Assert.Equal("$00M -> !007022", Heard().Trim())
 		Assert.Equal("", Box("txtRead").Text)
 	End Sub
 
